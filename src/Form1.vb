@@ -51,7 +51,7 @@ Public Class Form1
             End Try
 
             '各項目をデータクラスに格納
-            For Each lineStr As String In contents.Split(ControlChars.Cr)
+            For Each lineStr As String In contents.Split(ControlChars.Lf)
                 name = ""
                 value = ""
 
