@@ -46,7 +46,7 @@ Module Tests
         Return Script("dotnet", "printf 'Microsoft.AspNetCore.App 9.0.0 [/x]\nMicrosoft.NETCore.App 6.10.0 [/x]\n'")
     End Function
 
-    Function Button(ByVal f As Form1) As Control
+    Function Button(ByVal f As Form1) As Button
         Return f.Controls("Button1")
     End Function
 
@@ -82,7 +82,7 @@ Module Tests
         Dim installer As String = Script("installer", "touch '" & marker & "'")
         Using f As Form1 = Open("DotNetName=Microsoft.NETCore.App", "MinimumVer=6.0", _
                 "64bitInstaller=" & installer, "32bitInstaller=/bin/true")
-            CType(Button(f), Button).PerformClick()
+            Button(f).PerformClick()
             For i As Integer = 1 To 50
                 If File.Exists(marker) Then Exit For
                 Threading.Thread.Sleep(100)
@@ -101,7 +101,7 @@ Module Tests
 
     Function ClickCloseAndReturn() As Integer
         Dim f As Form1 = Open("DotNetExePath64=" & FakeDotNet(), "DotNetName=Microsoft.NETCore.App", "MinimumVer=6.0")
-        CType(Button(f), Button).PerformClick()
+        Button(f).PerformClick()
         Return 3
     End Function
 
