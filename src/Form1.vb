@@ -108,7 +108,6 @@ Public Class Form1
     End Class
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim strVerInfo As String
         Dim strDotNetName As String
         Dim strMinimumVer As String
         Dim strCurVer As String
