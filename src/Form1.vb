@@ -159,7 +159,7 @@ Public Class Form1
         strMinimumVer = initInfo.GetValue("MinimumVer", "")
         ' Output is split on line feeds only, so each line may keep a trailing carriage return.
         ' The version is cut out between spaces, so the return never reaches it.
-        Dim strArray() As String = ret.Split(Chr(&HA))
+        Dim strArray() As String = ret.Split(ControlChars.Lf)
         If strDotNetName = "" Then
             MsgBox("initファイルに DotNetName が指定されていません。", MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, "RalriNia")
             End
