@@ -14,7 +14,7 @@ Public Class Form1
     Public Class InitFile
         Private m_initInfo As New System.Collections.Generic.Dictionary _
             (Of String, String)
-        Private m_initFilePath
+        Private m_initFilePath As String
         Public ReadOnly Property initFilePath() As String
             Get
                 Return m_initFilePath
